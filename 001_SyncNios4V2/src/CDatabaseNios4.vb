@@ -610,6 +610,7 @@ Public Class CDatabaseNios4
 
         If Not IsNothing(DBConnection) Then
             _CN = DBConnection
+            TipoDB()
         End If
 
         Return True
@@ -743,7 +744,7 @@ Public Class CDatabaseNios4
 
                 For Each linea In spli
 
-                    If Letto And linea <> "" Then
+                    If Letto And linea <> "" And LCase(linea) <> "from" Then
                         Tablename = linea
                         Exit For
                     End If
@@ -919,11 +920,11 @@ Public Class CDatabaseNios4
                 Return Nothing
             End If
 
-            If File.Exists(SaveFileDirectory & "\" & GGUIDRifX & ".filenios4") Then
+            If File.Exists(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".filenios4") Then
 
 
                 Dim mso As New MemoryStream()
-                Dim z As ZipFile = ZipFile.Read(SaveFileDirectory & "\" & GGUIDRifX & ".filenios4")
+                Dim z As ZipFile = ZipFile.Read(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".filenios4")
                 z.Password = "<ZIP_PASSWORD>"
                 z.Entries(0).Extract(mso)
                 z.Dispose()
@@ -937,8 +938,8 @@ Public Class CDatabaseNios4
 
             End If
 
-            If File.Exists(SaveFileDirectory & "\" & GGUIDRifX & ".fileunios4") Then
-                Dim FileZip As Byte() = File.ReadAllBytes(SaveFileDirectory & "\" & GGUIDRifX & ".fileunios4")
+            If File.Exists(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".fileunios4") Then
+                Dim FileZip As Byte() = File.ReadAllBytes(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".fileunios4")
 
                 Return FileZip
             End If
@@ -1093,7 +1094,7 @@ Public Class CDatabaseNios4
                 End If
 
                 Dim FilePath As String = Trim(SaveFileDirectory)
-                If Mid(FilePath, Len(FilePath), 1) <> "\" Then FilePath = FilePath & "\"
+                If Mid(FilePath, Len(FilePath), 1) <> IO.Path.DirectorySeparatorChar Then FilePath = FilePath & IO.Path.DirectorySeparatorChar
 
                 Try
 
@@ -2095,7 +2096,7 @@ Public Class CDatabaseNios4
             If Not SetSQL("INSERT INTO so_tables (GGUID,lgroup) VALUES ('" & newGGUID_ & "','')", DBConnection) Then Return False
 
             Dim NS As Double = 1
-            If LCase(Mid(TablenameN_, 3)) = "so_" Or LCase(Mid(TablenameN_, 3)) = "lo_" Then NS = 2147483647
+            If LCase(Mid(TablenameN_, 1, 3)) = "so_" Or LCase(Mid(TablenameN_, 1, 3)) = "lo_" Then NS = 2147483647
             SCRIPTSQL = "UPDATE so_tables SET tid=" & UT.NTID() & ","
             SCRIPTSQL = SCRIPTSQL & "eli=0,"
             SCRIPTSQL = SCRIPTSQL & "arc=0,"

@@ -27,6 +27,10 @@ Partial Public Class CSyncNios4
     Public IsZipFile As Boolean = True
     Public UploadFile As Boolean = True
     Public DBSystem As String = "nios4"
+    ''' <summary>
+    ''' Address of the cloud service that Login, Synchronize and DownloadFile call.
+    ''' </summary>
+    Public ServerUrl As String = "https://app.cloudsync.example"
 
     Public Delegate Sub SendStatusEventHandler(ByVal Sender As CSyncNios4, ByVal PayLoad As JObject)
     Public Event SendStatus As SendStatusEventHandler
@@ -183,7 +187,7 @@ Partial Public Class CSyncNios4
         Try
 
             Dim strJson As String
-            Dim Connurl As String = "https://app.cloudsync.example/_master/?action=user_login&token=" & Token & "&system=" & DBSystem
+            Dim Connurl As String = ServerUrl & "/_master/?action=user_login&token=" & Token & "&system=" & DBSystem
             Dim request As HttpWebRequest = CreateConnection(Connurl)
             Dim response As HttpWebResponse = request.GetResponse()
             'create a stream to read the response
@@ -199,6 +203,7 @@ Partial Public Class CSyncNios4
                 ErrorN.ErrorMessage = ws.Item("error_message")
                 Return Nothing
             End If
+            _iduser = ws.Item("user")("id")
 
             Return ws
 
@@ -221,7 +226,7 @@ Partial Public Class CSyncNios4
 
             Dim strJson As String
             ' Credentials are escaped because they go into the query string.
-            Dim Connurl As String = "https://app.cloudsync.example/_master/?action=user_login&email=" & Uri.EscapeDataString(Username) & "&password=" & Uri.EscapeDataString(Password) & "&system=" & DBSystem
+            Dim Connurl As String = ServerUrl & "/_master/?action=user_login&email=" & Uri.EscapeDataString(Username) & "&password=" & Uri.EscapeDataString(Password) & "&system=" & DBSystem
             Dim request As HttpWebRequest = CreateConnection(Connurl)
             Dim response As HttpWebResponse = request.GetResponse()
             'create a stream to read the response
@@ -320,12 +325,12 @@ Partial Public Class CSyncNios4
                         ' Each file is deleted on its own so that one file that cannot be removed
                         ' does not stop the reset.
                         Try
-                            If System.IO.File.Exists(DB.SaveFileDirectory & "\" & row.Item("gguidrif") & ".filenios4") Then
-                                System.IO.File.Delete(DB.SaveFileDirectory & "\" & row.Item("gguidrif") & ".filenios4")
+                            If System.IO.File.Exists(DB.SaveFileDirectory & IO.Path.DirectorySeparatorChar & row.Item("gguidrif") & ".filenios4") Then
+                                System.IO.File.Delete(DB.SaveFileDirectory & IO.Path.DirectorySeparatorChar & row.Item("gguidrif") & ".filenios4")
                             End If
 
-                            If System.IO.File.Exists(DB.SaveFileDirectory & "\" & row.Item("gguidrif") & ".fileunios4") Then
-                                System.IO.File.Delete(DB.SaveFileDirectory & "\" & row.Item("gguidrif") & ".fileunios4")
+                            If System.IO.File.Exists(DB.SaveFileDirectory & IO.Path.DirectorySeparatorChar & row.Item("gguidrif") & ".fileunios4") Then
+                                System.IO.File.Delete(DB.SaveFileDirectory & IO.Path.DirectorySeparatorChar & row.Item("gguidrif") & ".fileunios4")
                             End If
                         Catch ex As Exception
                             Dim cont As Integer = 1
@@ -369,7 +374,7 @@ Partial Public Class CSyncNios4
             If TokenUser = "" Then TokenUser = _token
 
             Dim webClient As New WebClient
-            Dim Url As String = "https://app.cloudsync.example/_sync/?action=file_download&token=" & TokenUser & "&db=" & _dbnamecloud & "&dos=Windows&dmodel=desktop&gguid=" & GGUIDRif & "&tablename=" & TableName & "&system=" & DBSystem
+            Dim Url As String = ServerUrl & "/_sync/?action=file_download&token=" & TokenUser & "&db=" & _dbnamecloud & "&dos=Windows&dmodel=desktop&gguid=" & GGUIDRif & "&tablename=" & TableName & "&system=" & DBSystem
 
             If DownloadThumb Then
                 Url &= "&thumb=1"
@@ -426,7 +431,7 @@ Partial Public Class CSyncNios4
             Dim strJson As String
             Dim strCn As String = ""
 
-            strCn = "https://app.cloudsync.example/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop"
+            strCn = ServerUrl & "/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop"
             strCn &= "&partial=" & NumberRowSync.ToString & "&partial_from=" & ContaRighe.ToString & "&system=" & DBSystem
 
             Dim httpwebrequestsend As HttpWebRequest = CreateConnection(strCn)
@@ -490,7 +495,7 @@ Partial Public Class CSyncNios4
             Dim strJson As String
             Dim strCn As String = ""
 
-            strCn = "https://app.cloudsync.example/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop&partial_send=" & UT.CONVBO(InvioParziale) & "&system=" & DBSystem
+            strCn = ServerUrl & "/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop&partial_send=" & UT.CONVBO(InvioParziale) & "&system=" & DBSystem
             ' Only a non-partial send also passes partial and partial_from=0, the same paging
             ' parameters RiceviBlocco uses for its first page.
             If InvioParziale = False Then

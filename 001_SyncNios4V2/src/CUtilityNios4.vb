@@ -137,7 +137,7 @@ Public Class CUtilityNios4
             AggiungiSeparatoreLog()
             ' TidToNum gives a 14-digit whole number. That fits within Double's 15 significant
             ' digits, so ToString prints it without an exponent and the file name sorts by time.
-            System.IO.File.WriteAllLines(PercorsoLog + "\LogSyncNios4_" + TidToNum(Now).ToString + ".txt", ListLog.ToArray)
+            System.IO.File.WriteAllLines(PercorsoLog + IO.Path.DirectorySeparatorChar + "LogSyncNios4_" + TidToNum(Now).ToString + ".txt", ListLog.ToArray)
         Catch ex As Exception
 
         End Try

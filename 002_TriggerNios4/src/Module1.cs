@@ -44,8 +44,8 @@ namespace TriggerNios4
         {
             CSyncNios4 Nios4 = new CSyncNios4();
             FileInfo filePercorsoEseguibile = new FileInfo(Assembly.GetExecutingAssembly().Location);
-            percorsoprogramma = filePercorsoEseguibile.DirectoryName + @"\";
-            string percorsofilesettaggi = filePercorsoEseguibile.DirectoryName + "\\triggersyncnios4.json";
+            percorsoprogramma = filePercorsoEseguibile.DirectoryName + Path.DirectorySeparatorChar;
+            string percorsofilesettaggi = filePercorsoEseguibile.DirectoryName + Path.DirectorySeparatorChar + "triggersyncnios4.json";
             nomefilelog = percorsoprogramma + "log.txt";
             SegnaLOG(tempo() + " > TRIGGER SYNC NIOS4 V." + versione);
             try
@@ -101,6 +101,10 @@ namespace TriggerNios4
                 if (dictMain.ContainsKey("tid"))
                 {
                     tid = Conversions.ToDouble(dictMain["tid"]);
+                }
+                if (dictMain.ContainsKey("serverurl"))
+                {
+                    Nios4.ServerUrl = dictMain["serverurl"].ToString();
                 }
                 if (username == "" & psw == "" & token == "")
                 {
