@@ -50,7 +50,7 @@ Partial Public Class CSyncNios4
             If IsNothing(dtPulizia) Then Return False
             For Each r As DataRow In dtPulizia.Rows
                 If Trim(r("gguidrif")) = "1" Or Trim(r("gguidrif")) = "2" Then Continue For
-                RigheEliminate.Add(New JObject From {{"tablename", LCase(r("tablename"))}, {"gguid", Trim(r("gguidrif"))}})
+                RigheEliminate.Add(New JObject From {{"tablename", LCase(r("tablename").ToString)}, {"gguid", Trim(r("gguidrif").ToString)}})
             Next
 
             Dim dtBox As DataTable = DB.GetSQL("SELECT tablename, gguid, typeoperation FROM lo_syncbox GROUP BY tablename, gguid, typeoperation")
@@ -269,7 +269,7 @@ Partial Public Class CSyncNios4
     Private Function ValoreSQL(ByVal Letterale As String) As Object
         Letterale = Trim(Letterale)
         If Letterale = "NULL" Or Letterale = "" Then Return DBNull.Value
-        If Left(Letterale, 1) = "'" Then Return Replace(Mid(Letterale, 2, Len(Letterale) - 2), "''", "'")
+        If Left(Letterale, 1) = "'" Then Return Mid(Letterale, 2, Len(Letterale) - 2).Replace("''", "'")
         Return Val(Letterale)
     End Function
 
