@@ -113,11 +113,12 @@ Partial Public Class CSyncNios4
             Next
 
             'DOWNLOAD -------------------------------------
+            ' The first page's tid and count hold for the pass: later changes sort after them.
             TotaleRigheSYNC = dd("total")
+            ServerTID = dd("tid")
             Dim ContaRighe As Single = 0
             Do
                 If Not ApplicaBlocco(dd) Then Return False
-                ServerTID = dd("tid")
                 Dim RighePagina As Integer = Elenco(dd, "rows").Count
                 ContaRighe += RighePagina
                 RaiseEvent SendStatus(Me, Stato())

@@ -8,8 +8,9 @@ Imports System.Net.Sockets
 Public Class CloudTests
     Implements IDisposable
 
-    Private ReadOnly Servizio As Process
+    Private Servizio As Process
     Private ReadOnly Url As String
+    Private ReadOnly Argomenti As String
 
     Public Sub New()
         Dim Sonda As New TcpListener(IPAddress.Loopback, 0)
@@ -19,7 +20,12 @@ Public Class CloudTests
         Url = "http://127.0.0.1:" & Porta
         Dim Account As String = Path.GetTempFileName()
         File.WriteAllText(Account, "[{""email"":""ann@example.com"",""password"":""secret"",""token"":""tok-ann"",""id"":7,""db"":[""demo""]}]")
-        Servizio = Process.Start(New ProcessStartInfo("dotnet", "CloudServer.dll " & Porta & " " & Account) With {.WorkingDirectory = AppContext.BaseDirectory, .RedirectStandardOutput = True})
+        Argomenti = "CloudServer.dll " & Porta & " " & Account
+        Avvia()
+    End Sub
+
+    Private Sub Avvia()
+        Servizio = Process.Start(New ProcessStartInfo("dotnet", Argomenti) With {.WorkingDirectory = AppContext.BaseDirectory, .RedirectStandardOutput = True})
         Servizio.StandardOutput.ReadLine()
     End Sub
 
@@ -73,6 +79,47 @@ Public Class CloudTests
         Assert.Equal(New Byte() {9, 8, 7}, Altro.DB.DownloadFileAndSave("customers", "f1", "a.txt", CDatabaseNios4.FileType.File))
         Assert.Equal(New Byte() {9, 8, 7}, Altro.DB.RecoverFile("customers", "f1"))
         Assert.Equal(Of Object)("a.txt", Altro.DB.GetSQL("SELECT filename FROM lo_file").Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub SyncRunsInBatchesAndPagesAndAWipeRemovesTheSavedFiles()
+        Dim A As CSyncNios4 = NuovoSync()
+        A.ServerUrl = Url
+        A.NumberRowSync = 2
+        A.DB.CreateTable("customers")
+        A.DB.CreateField(CDatabaseNios4.FieldType.File, "customers", "doc", "Doc")
+        A.DB.SaveInSynBox("so_tables", "*customers")
+        A.DB.SaveInSynBox("so_fields", "*customers|doc")
+        For Each Nome In {"a", "b", "c"}
+            Dim Riga As CDatabaseNios4.RowN4 = A.DB.NewRowN4("customers")
+            Riga("doc") = "{""gguidfile"":""" & Nome & """}"
+            Riga.Save()
+            A.DB.SaveFile(CDatabaseNios4.FileType.File, New Byte() {1}, "customers", Nome, "", True)
+        Next
+        Dim Stati As New List(Of String)
+        AddHandler A.SendStatus, Sub(Mittente, Stato) Stati.Add(Stato("upload").ToString & "/" & Stato("download").ToString)
+
+        Assert.True(A.Synchronize("tok-ann", "demo", A.DB.DBConnection, 0))
+        Assert.Equal({"2/0", "3/0", "3/2", "3/3"}, Stati)
+
+        Dim B As CSyncNios4 = NuovoSync()
+        B.ServerUrl = Url
+        B.NumberRowSync = 2
+        B.DB.SaveFileInDB = False
+        B.DB.SaveFileDirectory = Directory.CreateTempSubdirectory("files").FullName
+        Dim Tid As Double = 0
+        Assert.True(B.Synchronize("ann@example.com", "secret", "demo", B.DB.DBConnection, Tid))
+        Assert.Equal(3, Conta(B.DB, "SELECT * FROM customers"))
+        Assert.Equal(3, B.ListNewData.Count)
+        Assert.Equal(3, Directory.GetFiles(B.DB.SaveFileDirectory, "*.filenios4").Length)
+
+        Servizio.Kill()
+        Servizio.WaitForExit()
+        Avvia()
+        Assert.True(B.Synchronize("ann@example.com", "secret", "demo", B.DB.DBConnection, Tid))
+        Assert.Equal(0, Conta(B.DB, "SELECT * FROM customers"))
+        Assert.Empty(Directory.GetFiles(B.DB.SaveFileDirectory))
+        Assert.Equal(0.0, Tid)
     End Sub
 
 End Class
