@@ -179,6 +179,7 @@ Partial Public Class CSyncNios4
         Dim CampiFile As Dictionary(Of String, CDatabaseNios4.FieldType) = DB.ElencoCampiFileImmagini()
         For Each R As JObject In Elenco(dd, "rows")
             Dim NomeTabella As String = LCase(R("tablename").ToString)
+            If Not DB.ExistsTable(NomeTabella) Then Continue For
             Dim GGUID As String = R("gguid").ToString
             Dim Valori As JObject = JObject.Parse(R("cvalues").ToString)
             Valori("tid") = R("tid")
