@@ -191,14 +191,13 @@ Partial Public Class CSyncNios4
                 Dim Valore As String = Valori.Value(Of String)(NomeCampo) & ""
                 Dim GGUIDOld As String = ""
                 Dim Esito As ConfrontoFile = ConfrontaFile(NomeTabella, NomeCampo, GGUID, Valore, GGUIDOld)
-                If Esito = ConfrontoFile.Nessuna And Locale.Rows.Count = 0 And Valore <> "" Then
-                    Esito = ConfrontoFile.ScaricaFile
-                    GGUIDOld = Metadati(Valore)("gguidfile").ToString
-                End If
+                If Esito = ConfrontoFile.Nessuna And Locale.Rows.Count = 0 And Valore <> "" Then Esito = ConfrontoFile.ScaricaFile
 
                 If Esito = ConfrontoFile.ScaricaFile Then
+                    Dim Meta As Dictionary(Of String, Object) = Metadati(Valore)
+                    GGUIDOld = Meta("gguidfile").ToString
                     Dim NomeFile As String = ""
-                    If Metadati(Valore).ContainsKey("filename") Then NomeFile = Metadati(Valore)("filename").ToString
+                    If Meta.ContainsKey("filename") Then NomeFile = Meta("filename").ToString
                     Dim TipoFile As CDatabaseNios4.FileType = CDatabaseNios4.FileType.Image
                     If CampiFile(Chiave) = CDatabaseNios4.FieldType.File Then TipoFile = CDatabaseNios4.FileType.File
                     If DownloadFileInSync Then

@@ -49,34 +49,17 @@ namespace System.Data.OleDb
 
         public DataTable GetOleDbSchemaTable(Guid schema, object[] restrictions)
         {
+            // Restrictions: catalog, schema, table name (for Columns), table type.
+            var command = new OleDbCommand(schema == OleDbSchemaGuid.Columns
+                ? "SELECT m.name AS TABLE_NAME, c.name AS COLUMN_NAME FROM sqlite_master m JOIN pragma_table_info(m.name) c " +
+                  "WHERE m.type='table' AND m.name NOT LIKE 'sqlite%' AND (? IS NULL OR m.name = ? COLLATE NOCASE) ORDER BY m.name, c.cid"
+                : "SELECT name AS TABLE_NAME FROM sqlite_master WHERE type='table' AND name NOT LIKE 'sqlite%' ORDER BY name", this);
+            var table = restrictions?.Length > 2 ? restrictions[2] : null;
+            command.Parameters.Add(new OleDbParameter("?", table));
+            command.Parameters.Add(new OleDbParameter("?", table));
             var result = new DataTable();
-            if (schema == OleDbSchemaGuid.Tables)
-            {
-                result.Columns.Add("TABLE_NAME", typeof(string));
-                foreach (DataRow row in Query("SELECT name FROM sqlite_master WHERE type='table' AND name NOT LIKE 'sqlite%' ORDER BY name").Rows)
-                    result.Rows.Add(row[0]);
-            }
-            else if (schema == OleDbSchemaGuid.Columns)
-            {
-                result.Columns.Add("TABLE_NAME", typeof(string));
-                result.Columns.Add("COLUMN_NAME", typeof(string));
-                var table = restrictions?.Length > 2 ? restrictions[2] as string : null;
-                foreach (DataRow t in Query("SELECT name FROM sqlite_master WHERE type='table' AND name NOT LIKE 'sqlite%' ORDER BY name").Rows)
-                {
-                    var name = (string)t[0];
-                    if (table != null && !string.Equals(name, table, StringComparison.OrdinalIgnoreCase)) continue;
-                    foreach (DataRow c in Query("SELECT name FROM pragma_table_info('" + name.Replace("'", "''") + "')").Rows)
-                        result.Rows.Add(name, c[0]);
-                }
-            }
+            new OleDbDataAdapter(command).Fill(result);
             return result;
-        }
-
-        private DataTable Query(string sql)
-        {
-            var table = new DataTable();
-            new OleDbDataAdapter(new OleDbCommand(sql, this)).Fill(table);
-            return table;
         }
     }
 
