@@ -2,6 +2,7 @@ using System.Data.OleDb;
 using System.Diagnostics;
 using System.Net;
 using System.Net.Sockets;
+using System.Runtime.InteropServices;
 using Newtonsoft.Json;
 using SyncNios4V2;
 
@@ -97,7 +98,7 @@ public sealed class Trigger
         var bin = AppContext.BaseDirectory;
         foreach (var file in Directory.GetFiles(bin, "*.dll").Concat(Directory.GetFiles(bin, "TriggerNios4.*.json")))
             File.Copy(file, Path.Combine(Folder, Path.GetFileName(file)));
-        foreach (var runtime in new[] { "unix", "linux-x64" })
+        foreach (var runtime in new[] { "unix", RuntimeInformation.RuntimeIdentifier })
             foreach (var file in Directory.GetFiles(Path.Combine(bin, "runtimes", runtime), "*", SearchOption.AllDirectories))
             {
                 var copy = Path.Combine(Folder, Path.GetRelativePath(bin, file));
