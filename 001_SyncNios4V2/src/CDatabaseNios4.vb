@@ -471,7 +471,7 @@ Public Class CDatabaseNios4
 
                             If IsDBNull(Row(C.ColumnName)) Then Row(C.ColumnName) = False
 
-                            SQLUPD = SQLUPD & " [" & C.ColumnName & "]=" & UT.CONVBO(Row(C.ColumnName))
+                            SQLUPD = SQLUPD & " [" & C.ColumnName & "]=" & UT.CONVBO(Row(C.ColumnName)) & ","
                             Modificati = True
 
                         Case "System.DateTime"
@@ -809,7 +809,7 @@ Public Class CDatabaseNios4
 
             Dim command As OleDbCommand = _CN.CreateCommand
             command.CommandText = SQL
-            Dim numRows As Integer = command.ExecuteReader.RecordsAffected
+            Dim numRows As Integer = command.ExecuteNonQuery()
             command.Dispose()
             command = Nothing
 
@@ -843,7 +843,7 @@ Public Class CDatabaseNios4
             Dim command As OleDbCommand = _CN.CreateCommand
             command.CommandText = SQLString
 
-            Dim numRows As Integer = command.ExecuteReader.RecordsAffected
+            Dim numRows As Integer = command.ExecuteNonQuery()
             command.Dispose()
             command = Nothing
 
@@ -924,11 +924,10 @@ Public Class CDatabaseNios4
 
 
                 Dim mso As New MemoryStream()
-                Dim z As ZipFile = ZipFile.Read(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".filenios4")
-                z.Password = "<ZIP_PASSWORD>"
-                z.Entries(0).Extract(mso)
-                z.Dispose()
-                z = Nothing
+                Using z As ZipFile = ZipFile.Read(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".filenios4")
+                    z.Password = "<ZIP_PASSWORD>"
+                    z.Entries(0).Extract(mso)
+                End Using
                 Dim b As Byte() = mso.ToArray
 
 
@@ -1043,7 +1042,7 @@ Public Class CDatabaseNios4
 
                         Dim im As Image = CType(File, Image)
                         im.Save(ms, TipoImmagine(im))
-                        byteImg = ms.GetBuffer
+                        byteImg = ms.ToArray
                     End If
 
                     Dim pa As OleDbParameter = New OleDbParameter("@f", SqlDbType.Image)
@@ -1085,7 +1084,7 @@ Public Class CDatabaseNios4
 
                         Dim im As Image = CType(File, Image)
                         im.Save(ms, TipoImmagine(im))
-                        SaveBytes = ms.GetBuffer
+                        SaveBytes = ms.ToArray
                     Else
                         SaveBytes = CType(File, Byte())
                     End If
@@ -1155,6 +1154,7 @@ Public Class CDatabaseNios4
             Dim tAdapter As OleDbDataAdapter = New OleDb.OleDbDataAdapter(cmd)
             tAdapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
             tAdapter.Fill(Tabella)
+            Tabella.TableName = System.Text.RegularExpressions.Regex.Match(SQLString, "(?i)\bfrom\s+\[?(\w+)").Groups(1).Value
 
             Return Tabella
 
@@ -1825,8 +1825,8 @@ Public Class CDatabaseNios4
                 SQL = SQL & "'',"
                 SQL = SQL & "0,"
                 SQL = SQL & "'" & UT.CONVAP(Utente("username").ToString) & "',"
-                SQL = SQL & NumeroSQL(Dic("is_admin")) & ","
                 SQL = SQL & NumeroSQL(Dic("is_user")) & ","
+                SQL = SQL & NumeroSQL(Dic("is_admin")) & ","
                 SQL = SQL & "'" & UT.CONVAP(Utente("param").ToString) & "',"
                 SQL = SQL & "'" & UT.CONVAP(Utente("username").ToString) & "',"
                 SQL = SQL & "-1,"

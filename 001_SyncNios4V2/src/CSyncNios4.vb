@@ -128,7 +128,7 @@ Partial Public Class CSyncNios4
                 ' An empty incoming value means the file was removed on the other side.
                 If ValoreConfronto = "" Then
                     ConfrontaFile = ConfrontoFile.EliminaLocale
-                    If Record.Item(NomeCampo) <> "" Then
+                    If UT.DBNullString(Record.Item(NomeCampo)) <> "" Then
                         ' Backslashes are doubled before parsing so Windows paths in the stored
                         ' JSON are read as literal characters; "C:\a" becomes "C:\\a", which
                         ' parses back to C:\a.
@@ -136,10 +136,10 @@ Partial Public Class CSyncNios4
                         GGUIDOld = dictdbold.Item("gguidfile").ToString
                     End If
                     Exit For
-                ElseIf ValoreConfronto = Record.Item(NomeCampo) Then
+                ElseIf ValoreConfronto = UT.DBNullString(Record.Item(NomeCampo)) Then
                     ConfrontaFile = ConfrontoFile.Nessuna
                     Exit For
-                ElseIf ValoreConfronto <> Record.Item(NomeCampo) Then
+                ElseIf ValoreConfronto <> UT.DBNullString(Record.Item(NomeCampo)) Then
                     ConfrontaFile = ConfrontoFile.ScaricaFile
                     Dim dictdbold As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(Replace(ValoreConfronto, "\", "\\"))
                     GGUIDOld = dictdbold.Item("gguidfile").ToString
@@ -387,7 +387,9 @@ Partial Public Class CSyncNios4
                 ' file.
                 Dim nomefileTemp As String = Guid.NewGuid.ToString & ".temp"
                 webClient2.DownloadFile(Url, PathTempFile & nomefileTemp)
-                Return System.IO.File.ReadAllBytes(PathTempFile & nomefileTemp)
+                Dim Scaricato As Byte() = System.IO.File.ReadAllBytes(PathTempFile & nomefileTemp)
+                System.IO.File.Delete(PathTempFile & nomefileTemp)
+                Return Scaricato
             Else
                 Return webClient.DownloadData(Url)
             End If
@@ -457,12 +459,12 @@ Partial Public Class CSyncNios4
             'get response
             Dim response As HttpWebResponse = request.GetResponse()
             'create a stream to read the response
-            Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.Default)
+            Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
             'decode the json 
             strJson = reader.ReadToEnd
-            Dim dd As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(strJson)
             reader.Close()
             response.Close()
+            Dim dd As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(strJson)
             ' A "KO" result copies the server's code and message into ErrorN and returns Nothing.
             If dd.Item("result") = "KO" Then
                 ErrorN.ErrorCode = dd.Item("code")
@@ -519,12 +521,12 @@ Partial Public Class CSyncNios4
             'get response
             Dim response As HttpWebResponse = request.GetResponse()
             'create a stream to read the response
-            Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.Default)
+            Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
             'decode the json 
             strJson = reader.ReadToEnd
-            Dim ddRis As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(strJson)
             reader.Close()
             response.Close()
+            Dim ddRis As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(strJson)
 
             If ddRis.Item("result") = "KO" Then
                 ErrorN.ErrorCode = ddRis.Item("code")

@@ -75,12 +75,6 @@ namespace System.Data.OleDb
         public new OleDbParameter Add(OleDbParameter parameter) { base.Add(parameter); return parameter; }
     }
 
-    public class OleDbDataReader
-    {
-        internal OleDbDataReader(int recordsAffected) { RecordsAffected = recordsAffected; }
-        public int RecordsAffected { get; }
-    }
-
     public class OleDbCommand : IDisposable
     {
         // A parameter marker outside quotes and brackets: `?` or `@name`.
@@ -119,8 +113,6 @@ namespace System.Data.OleDb
             using var command = ToSqlite();
             return command.ExecuteNonQuery();
         }
-
-        public OleDbDataReader ExecuteReader() => new OleDbDataReader(ExecuteNonQuery());
 
         public void Dispose() { }
     }
@@ -164,6 +156,7 @@ namespace System.Data.OleDb
                 case "DOUBLE": case "REAL": return typeof(double);
                 case "SINGLE": return typeof(float);
                 case "INTEGER": return typeof(int);
+                case "BIT": case "YESNO": return typeof(bool);
                 case "DATETIME": return typeof(DateTime);
                 case "OLEOBJECT": case "BLOB": return typeof(byte[]);
                 default: return typeof(object);

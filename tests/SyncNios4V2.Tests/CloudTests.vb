@@ -76,6 +76,11 @@ Public Class CloudTests
         Altro.Token = "tok-ann"
         Altro.DB.SaveFileInDB = False
         Altro.DB.SaveFileDirectory = Directory.CreateTempSubdirectory("files").FullName
+        Altro.DB.CreateTable("customers")
+        Altro.DB.SetSQL("ALTER TABLE customers ADD doc MEMO")
+        Altro.DB.SetSQL("INSERT INTO so_fields (gguid,tablename,fieldname,fieldtype) VALUES ('fd','customers','doc',28)")
+        Altro.DB.SetSQL("INSERT INTO customers (gguid) VALUES ('" & Riga("gguid") & "')", Nothing, True)
+        Assert.True(Altro.Synchronize("tok-ann", "demo", Altro.DB.DBConnection, 0))
         Assert.Equal(New Byte() {9, 8, 7}, Altro.DB.DownloadFileAndSave("customers", "f1", "a.txt", CDatabaseNios4.FileType.File))
         Assert.Equal(New Byte() {9, 8, 7}, Altro.DB.RecoverFile("customers", "f1"))
         Assert.Equal(Of Object)("a.txt", Altro.DB.GetSQL("SELECT filename FROM lo_file").Rows(0)(0))
@@ -90,6 +95,8 @@ Public Class CloudTests
         A.DB.CreateField(CDatabaseNios4.FieldType.File, "customers", "doc", "Doc")
         A.DB.SaveInSynBox("so_tables", "*customers")
         A.DB.SaveInSynBox("so_fields", "*customers|doc")
+        A.DB.SetSQL("INSERT INTO so_users (gguid,username,id,[param]) VALUES ('u1','ann',7,'{""is_admin"":1,""is_user"":0}')")
+        A.DB.SaveInSynBox("so_users", "*7")
         For Each Nome In {"a", "b", "c"}
             Dim Riga As CDatabaseNios4.RowN4 = A.DB.NewRowN4("customers")
             Riga("doc") = "{""gguidfile"":""" & Nome & """}"
@@ -112,6 +119,7 @@ Public Class CloudTests
         Assert.Equal(3, Conta(B.DB, "SELECT * FROM customers"))
         Assert.Equal(3, B.ListNewData.Count)
         Assert.Equal(3, Directory.GetFiles(B.DB.SaveFileDirectory, "*.filenios4").Length)
+        Assert.Equal(New Object() {0, 1}, B.DB.GetSQL("SELECT optionsbase, optionsadmin FROM so_localusers").Rows(0).ItemArray)
 
         Servizio.Kill()
         Servizio.WaitForExit()

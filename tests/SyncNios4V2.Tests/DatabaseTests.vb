@@ -65,11 +65,13 @@ Public Class DatabaseTests
         DB.CreateField(CDatabaseNios4.FieldType.Text, "customers", "city", "City")
         DB.CreateField(CDatabaseNios4.FieldType.DateField, "customers", "since", "Since")
         DB.CreateField(CDatabaseNios4.FieldType.NumberDecimal, "customers", "credit", "Credit")
+        DB.SetSQL("ALTER TABLE customers ADD vip BIT NOT NULL DEFAULT 0")
 
         Dim Riga As CDatabaseNios4.RowN4 = DB.NewRowN4("customers")
         Riga("city") = "L'Aquila"
         Riga("since") = New DateTime(2024, 2, 29, 13, 5, 9)
         Riga("credit") = 12.5
+        Riga("vip") = True
         Assert.True(Riga.Save())
         DB.NewRowN4("customers").Save()
 
@@ -78,6 +80,7 @@ Public Class DatabaseTests
         Assert.Equal(Of Object)("L'Aquila", Letta("city"))
         Assert.Equal(Of Object)(New DateTime(2024, 2, 29, 13, 5, 9), Letta("since"))
         Assert.Equal(Of Object)(12.5, Letta("credit"))
+        Assert.Equal(Of Object)(True, Letta("vip"))
         Assert.Null(Letta("missing"))
         Assert.Equal(2, DB.GetRowsN4("customers", "SELECT * FROM customers").Count)
         Assert.Null(DB.GetRowN4("customers", "nobody"))
@@ -104,6 +107,11 @@ Public Class DatabaseTests
         Assert.True(DB.Delete("g3", "customers"))
         Assert.Null(DB.GetRowN4("customers", "g3"))
         Assert.Equal("g3", Trim(DB.GetSQL("SELECT gguidrif FROM lo_cleanbox WHERE tablename='customers'").Rows(0)(0)))
+        DB.SetSQL("INSERT INTO customers (gguid) VALUES ('g4')")
+        Assert.True(DB.Trash("SELECT gguid FROM customers WHERE gguid='g4'"))
+        Assert.Equal(Of Object)(1, DB.GetRowN4("customers", "g4")("eli"))
+        Assert.True(DB.Delete("SELECT gguid FROM [customers] WHERE gguid='g4'"))
+        Assert.Null(DB.GetRowN4("customers", "g4"))
         Assert.False(DB.SetSQL("UPDATE nowhere SET x=1"))
         Assert.Equal("E7", DB.ErrorN.ErrorCode)
     End Sub

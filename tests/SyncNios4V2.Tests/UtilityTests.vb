@@ -81,7 +81,7 @@ Public Class UtilityTests
     Public Sub ForbiddenNamesAndCharacters()
         Dim UT As New CUtilityNios4
 
-        For Each Nome In {"my table", "1abc", "città", "a-b", "so_x", "LO_x", "thumb_a", "Select", "gguid", "id", "password"}
+        For Each Nome In {"my table", "1abc", "città", "a-b", "a?b", "so_x", "LO_x", "thumb_a", "Select", "gguid", "id", "password"}
             Assert.True(UT.ISForbiddenName(Nome), Nome)
         Next
         For Each Nome In {"customers", "city2", "orders_2024"}
