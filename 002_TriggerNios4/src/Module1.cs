@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Data.OleDb;
 using System.IO;
 using System.Reflection;
-using System.Runtime.CompilerServices;
-using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -25,18 +23,14 @@ namespace TriggerNios4
 
         public static Dictionary<string, object> CaricaSettaggi(string StringaSettaggi)
         {
-            Dictionary<string, object> CaricaSettaggiRet = default;
             try
             {
-                CaricaSettaggiRet = JsonConvert.DeserializeObject<Dictionary<string, object>>(StringaSettaggi);
+                return JsonConvert.DeserializeObject<Dictionary<string, object>>(StringaSettaggi);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                CaricaSettaggiRet = null;
-                ProjectData.ClearProjectError();
+                return null;
             }
-            return CaricaSettaggiRet;
         }
 
         [STAThread]
@@ -57,12 +51,12 @@ namespace TriggerNios4
                 }
                 string Settaggi = File.ReadAllText(percorsofilesettaggi);
                 Dictionary<string, object> dictMain = CaricaSettaggi(Settaggi);
-                if (Information.IsNothing(dictMain))
+                if (dictMain == null)
                 {
-                    Settaggi = Strings.Replace(Settaggi, @"\", @"\\");
+                    Settaggi = Settaggi.Replace(@"\", @"\\");
                     dictMain = CaricaSettaggi(Settaggi);
                 }
-                if (Information.IsNothing(dictMain))
+                if (dictMain == null)
                 {
                     SegnaLOG(tempo() + " > !!! Unable to read settings file");
                     ChiudiProgramma();
@@ -106,7 +100,7 @@ namespace TriggerNios4
                 {
                     Nios4.ServerUrl = dictMain["serverurl"].ToString();
                 }
-                if (username == "" & psw == "" & token == "")
+                if (username == "" && psw == "" && token == "")
                 {
                     SegnaLOG(tempo() + " > !!! Cloud login data is missing");
                     ChiudiProgramma();
@@ -116,7 +110,7 @@ namespace TriggerNios4
                     SegnaLOG(tempo() + " > !!! The cloud database name is missing");
                     ChiudiProgramma();
                 }
-                if (pathdbaccess == "" & connectionString == "")
+                if (pathdbaccess == "" && connectionString == "")
                 {
                     SegnaLOG(tempo() + " > !!! Connection parameters to the local database are missing");
                     ChiudiProgramma();
@@ -165,10 +159,7 @@ namespace TriggerNios4
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                var ex2 = ex;
-                SegnaLOG(tempo() + " > !!! " + ex2.Message);
-                ProjectData.ClearProjectError();
+                SegnaLOG(tempo() + " > !!! " + ex.Message);
             }
             ChiudiProgramma();
         }
@@ -180,7 +171,7 @@ namespace TriggerNios4
 
         public static string tempo()
         {
-            return DateAndTime.Now.ToString();
+            return DateTime.Now.ToString();
         }
 
         public static void SegnaLOG(string Stringa)
@@ -189,7 +180,6 @@ namespace TriggerNios4
             Console.WriteLine(Stringa);
         }
 
-        [MethodImpl(MethodImplOptions.NoInlining | MethodImplOptions.NoOptimization)]
         public static void ChiudiProgramma()
         {
             try
@@ -203,27 +193,25 @@ namespace TriggerNios4
                 {
                     using (StreamWriter sw2 = File.CreateText(nomefilelog))
                     {
-                        foreach (string _rigaLOG in RigheLOG)
-                            sw2.WriteLine(_rigaLOG);
+                        foreach (string rigaLOG in RigheLOG)
+                            sw2.WriteLine(rigaLOG);
                     }
                 }
                 else
                 {
                     using (StreamWriter sw = File.AppendText(nomefilelog))
                     {
-                        foreach (string _rigaLOG in RigheLOG)
-                            sw.WriteLine(_rigaLOG);
+                        foreach (string rigaLOG in RigheLOG)
+                            sw.WriteLine(rigaLOG);
                     }
                 }
 
                 RigheLOG.Clear();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
             }
-            ProjectData.EndApp();
+            Environment.Exit(0);
         }
     }
 }
