@@ -24,9 +24,6 @@ Public Class CDatabaseNios4
                     If IsNothing(Riga) Then Return Nothing
                     If Riga.Table.Columns.Contains(FieldName) Then
                         Return Riga(FieldName)
-                    Else
-                        'Errore gestito
-                        Dim X As Integer = 1
                     End If
                 Catch ex As Exception
                     ErrorN.ErrorMessage = ex.Message
@@ -58,8 +55,6 @@ Public Class CDatabaseNios4
                 If Not DB.SettaConnessione(DBConnection) Then Return False
 
                 If Tablename = "" Then Return False
-
-                Dim Tabella As DataTable = Riga.Table
 
                 If Not DB.SaveDataRow(Tablename, Riga, Nothing) Then Return False
 
@@ -317,8 +312,6 @@ Public Class CDatabaseNios4
         Try
             If Not SettaConnessione(DBConnection) Then Return Nothing
 
-            Dim gguid2 As String = Guid.NewGuid.ToString
-
             Dim table As DataTable = GetSQL("SELECT * FROM " & TableName & " WHERE gguid='" & GGUID & "'")
             If IsNothing(table) Then Return Nothing
             If table.Rows.Count = 0 Then Return Nothing
@@ -346,8 +339,6 @@ Public Class CDatabaseNios4
         Try
 
             If Not SettaConnessione(DBConnection) Then Return Nothing
-
-            Dim gguid2 As String = Guid.NewGuid.ToString
 
             Dim table As DataTable = GetSQL("SELECT * FROM " & TableName & " WHERE gguid='X'")
             If IsNothing(table) Then Return Nothing
@@ -405,11 +396,8 @@ Public Class CDatabaseNios4
 
             Dim R As DataRow = Table.NewRow
 
-            Dim ExsitTID As Boolean = False
-
             For Each C As DataColumn In Table.Columns
                 R(C.ColumnName) = DefaultValueDataColumn(C)
-                If C.ColumnName = "uta" Then ExsitTID = True
             Next
             Table.Rows.Add(R)
 
@@ -430,7 +418,6 @@ Public Class CDatabaseNios4
             If Not SettaConnessione(DBConnection) Then Return False
 
             Dim Table As DataTable = Row.Table
-            Dim Campi As String = ""
             If Row("gguid") = "" Or Len(Row("gguid")) = 6 Then
                 Dim GGUID2 As String = Guid.NewGuid.ToString
                 If Not SetSQL("INSERT INTO " & TableName & "(gguid,utc,tidc) VALUES ('" & GGUID2 & "'," & "''," & UT.NTID() & ")") Then Return False
@@ -445,12 +432,6 @@ Public Class CDatabaseNios4
             For Each C As DataColumn In Table.Columns
 
                 If C.ColumnName <> "gguid" And C.ColumnName <> "NN" And C.ColumnName <> "CC" And C.ColumnName <> "utc" And C.ColumnName <> "tidc" Then
-
-                    Campi = C.ColumnName
-
-                    If IsDBNull(Row(C.ColumnName)) Then
-                        Dim X As Integer = 1
-                    End If
 
                     Select Case C.DataType.ToString
 
@@ -769,8 +750,6 @@ Public Class CDatabaseNios4
 
                 End If
 
-            Else
-                Dim timpeld As Integer = 1
             End If
 
             Dim Ok As Boolean = True
@@ -788,7 +767,7 @@ Public Class CDatabaseNios4
             End If
 
         Catch ex As Exception
-            Dim X As Integer = 1
+
         End Try
 
     End Sub
@@ -809,12 +788,11 @@ Public Class CDatabaseNios4
 
             Dim command As OleDbCommand = _CN.CreateCommand
             command.CommandText = SQL
-            Dim numRows As Integer = command.ExecuteNonQuery()
+            command.ExecuteNonQuery()
             command.Dispose()
-            command = Nothing
 
         Catch ex As Exception
-            Dim X As Integer = 1
+
         End Try
 
     End Sub
@@ -843,9 +821,8 @@ Public Class CDatabaseNios4
             Dim command As OleDbCommand = _CN.CreateCommand
             command.CommandText = SQLString
 
-            Dim numRows As Integer = command.ExecuteNonQuery()
+            command.ExecuteNonQuery()
             command.Dispose()
-            command = Nothing
 
             If Not SkipSync Then
                 SaveSQLInSync(SQLString)
@@ -856,8 +833,6 @@ Public Class CDatabaseNios4
         Catch ex As Exception
             ErrorN.ErrorCode = "E7"
             ErrorN.ErrorMessage = ex.Message
-            If UT.LogCreation Then
-            End If
             Return False
         End Try
 
@@ -874,7 +849,6 @@ Public Class CDatabaseNios4
         If IsNothing(FileBytes) And ErrorN.ErrorCode <> "E000" Then Return Nothing
 
         If Not IsNothing(FileBytes) Then
-            Dim NT As FileType = FileType.File
             If Not SaveFile(FileType, FileBytes, TableName, GGUIDRif, FileName, SaveFileInDB) Then Return Nothing
         End If
 
@@ -887,8 +861,7 @@ Public Class CDatabaseNios4
 
         If Not SettaConnessione(DBConnection) Then Return Nothing
 
-        Dim RET As Byte() = RecoverFile(TableName, GGUIDRif, DBConnection)
-        Return RET
+        Return RecoverFile(TableName, GGUIDRif, DBConnection)
     End Function
     Public Function RecoverFile(ByVal TableName As String, ByVal GGUIDRif As String, Optional DBConnection As OleDb.OleDbConnection = Nothing) As Byte()
 
@@ -928,19 +901,13 @@ Public Class CDatabaseNios4
                     z.Password = "<ZIP_PASSWORD>"
                     z.Entries(0).Extract(mso)
                 End Using
-                Dim b As Byte() = mso.ToArray
-
-
-
-                Return b
+                Return mso.ToArray
 
 
             End If
 
             If File.Exists(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".fileunios4") Then
-                Dim FileZip As Byte() = File.ReadAllBytes(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".fileunios4")
-
-                Return FileZip
+                Return File.ReadAllBytes(SaveFileDirectory & IO.Path.DirectorySeparatorChar & GGUIDRifX & ".fileunios4")
             End If
 
             Return Nothing
@@ -1106,7 +1073,7 @@ Public Class CDatabaseNios4
                     End If
 
                 Catch ex As Exception
-                    Dim X As Integer = 1
+
                 End Try
 
                 If NT.IsZipFile Then
@@ -1143,7 +1110,7 @@ Public Class CDatabaseNios4
             If UT.LogCreation Then UT.AddListLog("GETSQL - " & SQLString, 1)
             Dim Tabella As DataTable = New DataTable()
 
-            Dim cmd As OleDbCommand = New OleDbCommand()
+            Dim cmd As OleDbCommand
             If Not IsNothing(DBConnection) Then
                 cmd = New OleDbCommand(SQLString, DBConnection)
             Else
@@ -1500,14 +1467,14 @@ Public Class CDatabaseNios4
             Next
 
             Dim TableNios4 As DataTable = GetSQL("SELECT tablename,tid FROM so_tables ORDER BY tablename")
-            Dim Result3 As New Dictionary(Of String, Double)
+            Dim Result As New Dictionary(Of String, Double)
             For Each r As DataRow In TableNios4.Rows
                 If r.RowState = DataRowState.Deleted Then Continue For
-                If TablesList.Contains(LCase(r("tablename"))) And Not Result3.ContainsKey(LCase(r("tablename"))) Then Result3.Add(LCase(r("tablename")), CDbl(r("tid")))
+                If TablesList.Contains(LCase(r("tablename"))) And Not Result.ContainsKey(LCase(r("tablename"))) Then Result.Add(LCase(r("tablename")), CDbl(r("tid")))
 
             Next
 
-            Return Result3
+            Return Result
 
         Catch ex As Exception
             ErrorN.ErrorCode = "E15"
@@ -1624,18 +1591,18 @@ Public Class CDatabaseNios4
 
             Dim fieldlist As List(Of String) = ListFields(Tablename, DBConnection)
 
-            Dim Result3 As New Dictionary(Of String, FieldType)
+            Dim Result As New Dictionary(Of String, FieldType)
 
             Dim table As DataTable = GetSQL("SELECT fieldname,fieldtype FROM so_fields WHERE tablename='" & Tablename & "' AND eli=0 ORDER BY fieldname", DBConnection)
 
             For Each r As DataRow In table.Rows
                 If r.RowState = DataRowState.Deleted Then Continue For
                 Dim CN As String = LCase(r("fieldname"))
-                If fieldlist.Contains(CN) And Not Result3.ContainsKey(CN) Then Result3.Add(CN, CInt(r("fieldtype")))
+                If fieldlist.Contains(CN) And Not Result.ContainsKey(CN) Then Result.Add(CN, CInt(r("fieldtype")))
             Next
 
 
-            Return Result3
+            Return Result
 
         Catch ex As Exception
             ErrorN.ErrorCode = "E19"
@@ -1648,15 +1615,15 @@ Public Class CDatabaseNios4
 
         If Not SettaConnessione(DBConnection) Then Return Nothing
 
-        Dim Result3 As New List(Of String)
+        Dim Result As New List(Of String)
 
-        Dim dt3 As DataTable = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, TableName, Nothing})
+        Dim dtColumns As DataTable = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, TableName, Nothing})
 
-        For i As Integer = 0 To dt3.Rows.Count - 1
-            Result3.Add(dt3.Rows(i)("COLUMN_NAME").ToString)
+        For i As Integer = 0 To dtColumns.Rows.Count - 1
+            Result.Add(dtColumns.Rows(i)("COLUMN_NAME").ToString)
         Next
 
-        Return Result3
+        Return Result
 
     End Function
     Public Function CreateIndex(ByVal IndexName As String, ByVal TableName As String, ByVal FieldName As String, Optional DBConnection As OleDb.OleDbConnection = Nothing) As Boolean
@@ -1919,9 +1886,9 @@ Public Class CDatabaseNios4
         ErrorN.ResetError()
         Try
             If Not SettaConnessione(DBConnection) Then Return True
-            Dim dt3 As DataTable = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, Tablename, Nothing})
-            For i As Integer = 0 To dt3.Rows.Count - 1
-                If UCase(dt3.Rows(i)("COLUMN_NAME").ToString) = UCase(Fieldname) Then Return True
+            Dim dtColumns As DataTable = _CN.GetOleDbSchemaTable(OleDbSchemaGuid.Columns, New Object() {Nothing, Nothing, Tablename, Nothing})
+            For i As Integer = 0 To dtColumns.Rows.Count - 1
+                If UCase(dtColumns.Rows(i)("COLUMN_NAME").ToString) = UCase(Fieldname) Then Return True
 
             Next
         Catch ex As Exception
@@ -2096,7 +2063,7 @@ Public Class CDatabaseNios4
             If Not SetSQL("INSERT INTO so_tables (GGUID,lgroup) VALUES ('" & newGGUID_ & "','')", DBConnection) Then Return False
 
             Dim NS As Double = 1
-            If LCase(Mid(TablenameN_, 1, 3)) = "so_" Or LCase(Mid(TablenameN_, 1, 3)) = "lo_" Then NS = 2147483647
+            If LCase(Mid(TablenameN_, 1, 3)) = "so_" Or LCase(Mid(TablenameN_, 1, 3)) = "lo_" Then NS = Integer.MaxValue
             SCRIPTSQL = "UPDATE so_tables SET tid=" & UT.NTID() & ","
             SCRIPTSQL = SCRIPTSQL & "eli=0,"
             SCRIPTSQL = SCRIPTSQL & "arc=0,"
@@ -2112,9 +2079,9 @@ Public Class CDatabaseNios4
             SCRIPTSQL = SCRIPTSQL & "tablename='" & LCase(TablenameN_) & "',"
 
 
-            Dim str As New Dictionary(Of String, Object)
-            str.Add("TTYPE", 0)
-            SCRIPTSQL = SCRIPTSQL & "[param]='" & UT.CONVAP(Newtonsoft.Json.JsonConvert.SerializeObject(str)) & "',"
+            Dim DictionaryParam As New Dictionary(Of String, Object)
+            DictionaryParam.Add("TTYPE", 0)
+            SCRIPTSQL = SCRIPTSQL & "[param]='" & UT.CONVAP(Newtonsoft.Json.JsonConvert.SerializeObject(DictionaryParam)) & "',"
 
             SCRIPTSQL = SCRIPTSQL & "expressions='',"
             SCRIPTSQL = SCRIPTSQL & "newlabel='" & UT.CONVAP("New " & TablenameN_) & "',"

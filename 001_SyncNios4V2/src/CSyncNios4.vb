@@ -333,7 +333,7 @@ Partial Public Class CSyncNios4
                                 System.IO.File.Delete(DB.SaveFileDirectory & IO.Path.DirectorySeparatorChar & row.Item("gguidrif") & ".fileunios4")
                             End If
                         Catch ex As Exception
-                            Dim cont As Integer = 1
+
                         End Try
 
                     Next
@@ -382,11 +382,10 @@ Partial Public Class CSyncNios4
 
             ' PathTempFile is joined to the name with no separator, so it must end with one.
             If PathTempFile <> "" Then
-                Dim webClient2 As New WebClient
                 ' A new GUID per download keeps concurrent downloads from writing to the same temp
                 ' file.
                 Dim nomefileTemp As String = Guid.NewGuid.ToString & ".temp"
-                webClient2.DownloadFile(Url, PathTempFile & nomefileTemp)
+                webClient.DownloadFile(Url, PathTempFile & nomefileTemp)
                 Dim Scaricato As Byte() = System.IO.File.ReadAllBytes(PathTempFile & nomefileTemp)
                 System.IO.File.Delete(PathTempFile & nomefileTemp)
                 Return Scaricato
@@ -431,9 +430,7 @@ Partial Public Class CSyncNios4
             End If
 
             Dim strJson As String
-            Dim strCn As String = ""
-
-            strCn = ServerUrl & "/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop"
+            Dim strCn As String = ServerUrl & "/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop"
             strCn &= "&partial=" & NumberRowSync.ToString & "&partial_from=" & ContaRighe.ToString & "&system=" & DBSystem
 
             Dim httpwebrequestsend As HttpWebRequest = CreateConnection(strCn)
@@ -454,10 +451,8 @@ Partial Public Class CSyncNios4
             mystream.Write(bytedict, 0, bytedict.Length)
             mystream.Close()
 
-            'create a request to the web service
-            Dim request As HttpWebRequest = httpwebrequestsend
             'get response
-            Dim response As HttpWebResponse = request.GetResponse()
+            Dim response As HttpWebResponse = httpwebrequestsend.GetResponse()
             'create a stream to read the response
             Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
             'decode the json 
@@ -495,9 +490,7 @@ Partial Public Class CSyncNios4
             End If
 
             Dim strJson As String
-            Dim strCn As String = ""
-
-            strCn = ServerUrl & "/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop&partial_send=" & UT.CONVBO(InvioParziale) & "&system=" & DBSystem
+            Dim strCn As String = ServerUrl & "/_sync/?action=sync_all&token=" & _token & "&db=" & _dbnamecloud & "&tid_sync=" & TID & "&dos=Windows&dmodel=desktop&partial_send=" & UT.CONVBO(InvioParziale) & "&system=" & DBSystem
             ' Only a non-partial send also passes partial and partial_from=0, the same paging
             ' parameters RiceviBlocco uses for its first page.
             If InvioParziale = False Then
@@ -516,10 +509,8 @@ Partial Public Class CSyncNios4
             mystream.Write(bytedict, 0, bytedict.Length)
             mystream.Close()
 
-            'create a request to the web service
-            Dim request As HttpWebRequest = httpwebrequestsend
             'get response
-            Dim response As HttpWebResponse = request.GetResponse()
+            Dim response As HttpWebResponse = httpwebrequestsend.GetResponse()
             'create a stream to read the response
             Dim reader As StreamReader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
             'decode the json 

@@ -725,25 +725,25 @@ Public Class CUtilityNios4
 
     ''' <summary>
     ''' Returns True for a leading digit, any space, or any key of RimpiazzaCaratteri, including
-    ''' accented letters. ValidName holds that True result.
+    ''' accented letters.
     ''' </summary>
     Function ISForbiddenChar(Value As String) As Boolean
-        Dim ValidName As Boolean = False
+        Dim Forbidden As Boolean = False
 
         Dim FirstChar As String = Mid(Value, 1, 1)
         If IsNumeric(FirstChar) Then Return True
         If InStr(Value, " ") > 0 Then
-            ValidName = True
+            Forbidden = True
         End If
         ' The keys are copied into a new list on every call.
         Dim Lista As List(Of String) = New List(Of String)(RimpiazzaCaratteri.Keys)
         For Each item In Lista
             If InStr(Value, item) > 0 Then
-                ValidName = True
+                Forbidden = True
             End If
         Next
 
-        Return ValidName
+        Return Forbidden
     End Function
 
 End Class
