@@ -735,9 +735,7 @@ Public Class CUtilityNios4
         If InStr(Value, " ") > 0 Then
             Forbidden = True
         End If
-        ' The keys are copied into a new list on every call.
-        Dim Lista As List(Of String) = New List(Of String)(RimpiazzaCaratteri.Keys)
-        For Each item In Lista
+        For Each item In RimpiazzaCaratteri.Keys
             If InStr(Value, item) > 0 Then
                 Forbidden = True
             End If
